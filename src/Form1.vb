@@ -162,6 +162,10 @@ Public Class Form1
 
         Loop
 
+        For i = 0 To allDevices.Count - 1
+            communicators(i).Dispose()
+        Next
+
     End Sub
 
     ' Callback function invoked by Pcap.Net for every incoming packet
@@ -179,11 +183,12 @@ Public Class Form1
 
         Dim tcpclnt As New TcpClient
 
-        ' BeginConnect with a wait is used because a plain Connect has no timeout setting.
-        Dim conResult = tcpclnt.BeginConnect(oldIP, m_AirScanPort, Nothing, Nothing)
-        'wait 5 seconds for connect
-        Dim wh As Threading.WaitHandle = conResult.AsyncWaitHandle
+        Dim wh As Threading.WaitHandle = Nothing
         Try
+            ' BeginConnect with a wait is used because a plain Connect has no timeout setting.
+            Dim conResult = tcpclnt.BeginConnect(oldIP, m_AirScanPort, Nothing, Nothing)
+            'wait 5 seconds for connect
+            wh = conResult.AsyncWaitHandle
             ' After 5 seconds without a connection, the client is closed and the throw sends
             ' control to the error message below.
             If Not conResult.AsyncWaitHandle.WaitOne(TimeSpan.FromSeconds(5), False) Then
@@ -193,12 +198,13 @@ Public Class Form1
                 tcpclnt.EndConnect(conResult)
             End If
         Catch ex As Exception
+            tcpclnt.Close()
             MessageBox.Show("Connection Failed." & vbNewLine & "Check IP or power cycle the unit", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return
         Finally
             ' The Finally block runs on both paths, so the wait handle is released whether or not
             ' the connect succeeded.
-            wh.Close()
+            If wh IsNot Nothing Then wh.Close()
         End Try
 
         Dim tcpstream As NetworkStream = Nothing
@@ -224,9 +230,9 @@ Public Class Form1
         tcpclnt.Close()
 
         If IPMaskConfirmed Then
-            'Do ping to confirm change
+            'Do ping to confirm change (a new mask leaves the unit at its old IP)
             Dim pinger As New System.Net.NetworkInformation.Ping
-            pinger.Send(NewValue, 1000)
+            pinger.Send(If(Mask, oldIP, NewValue), 1000)
         End If
 
     End Sub
@@ -274,13 +280,13 @@ Public Class Form1
                 ' Each branch ends in Continue For, so the first matching test decides the byte.
                 ' Reordering the tests can change the output.
                 For j = 0 To words2.Length - 1
-                    If words2(j).Contains("d") Then
+                    If words2(j).StartsWith("d") AndAlso IsNumeric(words2(j).Substring(1)) Then
                         Dim value As Integer = CType(words2(j).Substring(1), Integer)
                         NewOutput(ArrayLen) = Convert.ToByte(value)
                         ArrayLen += 1
                         Continue For
                     End If
-                    If words2(j).Contains("h") Then
+                    If words2(j).StartsWith("h") AndAlso Integer.TryParse(words2(j).Substring(1), System.Globalization.NumberStyles.HexNumber, Nothing, Nothing) Then
                         Dim value2 As String = words2(j).Substring(1)
                         NewOutput(ArrayLen) = Byte.Parse(value2, System.Globalization.NumberStyles.HexNumber)
                         ArrayLen += 1

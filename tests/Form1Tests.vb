@@ -129,6 +129,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub MessageToBytesCopiesTextAndConvertsBracketedWords()
         Assert.Equal(New Byte() {83, 80, 2, 65, &H41, 120, 3}, m_form.MessageToBytes("SP[STX d65 h41 xyz]x[ETX]"))
+        Assert.Equal(New Byte() {16, 17, 20, 1, 9}, m_form.MessageToBytes("[dle dc1 dc4 soh ht]"))
         Assert.Null(m_form.MessageToBytes(Nothing))
     End Sub
 

@@ -63,6 +63,8 @@ Namespace PcapDotNet.Core
     End Class
 
     Public Class PacketCommunicator
+        Implements IDisposable
+
         Private ReadOnly m_device As LibPcapLiveDevice
         Private ReadOnly m_readTimeout As Integer
 
@@ -94,6 +96,10 @@ Namespace PcapDotNet.Core
             packet = New Packet(bytes, pcapHeader.Timeval.Date.ToLocalTime())
             Return PacketCommunicatorReceiveResult.Ok
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            m_device.Close()
+        End Sub
     End Class
 
 End Namespace
