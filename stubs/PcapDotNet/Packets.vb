@@ -13,6 +13,7 @@ Namespace PcapDotNet.Packets
         Public Sub New(ByVal data As Byte(), ByVal timestamp As Date)
             m_data = data
             Me.Timestamp = timestamp
+            Ethernet = New EthernetDatagram(CType(PacketDotNet.Packet.ParsePacket(PacketDotNet.LinkLayers.Ethernet, data), PacketDotNet.EthernetPacket))
         End Sub
 
         Public ReadOnly Property Timestamp As Date
@@ -23,11 +24,10 @@ Namespace PcapDotNet.Packets
             End Get
         End Property
 
+        ''' <summary>
+        ''' Parsed once, when the frame is captured.
+        ''' </summary>
         Public ReadOnly Property Ethernet As EthernetDatagram
-            Get
-                Return New EthernetDatagram(CType(PacketDotNet.Packet.ParsePacket(PacketDotNet.LinkLayers.Ethernet, m_data), PacketDotNet.EthernetPacket))
-            End Get
-        End Property
     End Class
 
 End Namespace
