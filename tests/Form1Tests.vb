@@ -81,10 +81,11 @@ Public Class Form1Tests
     <Fact>
     Public Sub PingSendsAnEchoRequest()
         Dim lo As LivePacketDevice = LivePacketDevice.AllLocalMachine.Single(Function(d) d.Name = "lo")
-        Dim capture As PacketCommunicator = lo.Open(65536, PacketDeviceOpenAttributes.Promiscuous, 3000)
-        capture.SetFilter("icmp[icmptype] = icmp-echo and dst host 127.0.0.2")
-        Press("Button3", "txtOldIP", "127.0.0.2")
-        Assert.Equal(PacketCommunicatorReceiveResult.Ok, capture.ReceivePacket(Nothing))
+        Using capture As PacketCommunicator = lo.Open(65536, PacketDeviceOpenAttributes.Promiscuous, 3000)
+            capture.SetFilter("icmp[icmptype] = icmp-echo and dst host 127.0.0.2")
+            Press("Button3", "txtOldIP", "127.0.0.2")
+            Assert.Equal(PacketCommunicatorReceiveResult.Ok, capture.ReceivePacket(Nothing))
+        End Using
     End Sub
 
     ''' <summary>
