@@ -293,162 +293,162 @@ Public Class Form1
                         Continue For
                     End If
                     If words2(j).ToLower = "nul" Then
-                        NewOutput(ArrayLen) = CType(0, Byte)
+                        NewOutput(ArrayLen) = 0
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "soh" Then
-                        NewOutput(ArrayLen) = CType(1, Byte)
+                        NewOutput(ArrayLen) = 1
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "stx" Then
-                        NewOutput(ArrayLen) = CType(2, Byte)
+                        NewOutput(ArrayLen) = 2
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "etx" Then
-                        NewOutput(ArrayLen) = CType(3, Byte)
+                        NewOutput(ArrayLen) = 3
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "eot" Then
-                        NewOutput(ArrayLen) = CType(4, Byte)
+                        NewOutput(ArrayLen) = 4
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "enq" Then
-                        NewOutput(ArrayLen) = CType(5, Byte)
+                        NewOutput(ArrayLen) = 5
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "ack" Then
-                        NewOutput(ArrayLen) = CType(6, Byte)
+                        NewOutput(ArrayLen) = 6
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "bel" Then
-                        NewOutput(ArrayLen) = CType(7, Byte)
+                        NewOutput(ArrayLen) = 7
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "bs" Then
-                        NewOutput(ArrayLen) = CType(8, Byte)
+                        NewOutput(ArrayLen) = 8
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "ht" Then
-                        NewOutput(ArrayLen) = CType(9, Byte)
+                        NewOutput(ArrayLen) = 9
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "lf" Then
-                        NewOutput(ArrayLen) = CType(10, Byte)
+                        NewOutput(ArrayLen) = 10
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "vt" Then
-                        NewOutput(ArrayLen) = CType(11, Byte)
+                        NewOutput(ArrayLen) = 11
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "ff" Then
-                        NewOutput(ArrayLen) = CType(12, Byte)
+                        NewOutput(ArrayLen) = 12
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "cr" Then
-                        NewOutput(ArrayLen) = CType(13, Byte)
+                        NewOutput(ArrayLen) = 13
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "so" Then
-                        NewOutput(ArrayLen) = CType(14, Byte)
+                        NewOutput(ArrayLen) = 14
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "si" Then
-                        NewOutput(ArrayLen) = CType(15, Byte)
+                        NewOutput(ArrayLen) = 15
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "dle" Then
-                        NewOutput(ArrayLen) = CType(16, Byte)
+                        NewOutput(ArrayLen) = 16
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "dc1" Then
-                        NewOutput(ArrayLen) = CType(17, Byte)
+                        NewOutput(ArrayLen) = 17
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "dc2" Then
-                        NewOutput(ArrayLen) = CType(18, Byte)
+                        NewOutput(ArrayLen) = 18
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "dc3" Then
-                        NewOutput(ArrayLen) = CType(19, Byte)
+                        NewOutput(ArrayLen) = 19
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "dc4" Then
-                        NewOutput(ArrayLen) = CType(20, Byte)
+                        NewOutput(ArrayLen) = 20
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "nak" Then
-                        NewOutput(ArrayLen) = CType(21, Byte)
+                        NewOutput(ArrayLen) = 21
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "syn" Then
-                        NewOutput(ArrayLen) = CType(22, Byte)
+                        NewOutput(ArrayLen) = 22
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "etb" Then
-                        NewOutput(ArrayLen) = CType(23, Byte)
+                        NewOutput(ArrayLen) = 23
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "can" Then
-                        NewOutput(ArrayLen) = CType(24, Byte)
+                        NewOutput(ArrayLen) = 24
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "em" Then
-                        NewOutput(ArrayLen) = CType(25, Byte)
+                        NewOutput(ArrayLen) = 25
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "sub" Then
-                        NewOutput(ArrayLen) = CType(26, Byte)
+                        NewOutput(ArrayLen) = 26
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "esc" Then
-                        NewOutput(ArrayLen) = CType(27, Byte)
+                        NewOutput(ArrayLen) = 27
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "fs" Then
-                        NewOutput(ArrayLen) = CType(28, Byte)
+                        NewOutput(ArrayLen) = 28
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "gs" Then
-                        NewOutput(ArrayLen) = CType(29, Byte)
+                        NewOutput(ArrayLen) = 29
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "rs" Then
-                        NewOutput(ArrayLen) = CType(30, Byte)
+                        NewOutput(ArrayLen) = 30
                         ArrayLen += 1
                         Continue For
                     End If
                     If words2(j).ToLower = "us" Then
-                        NewOutput(ArrayLen) = CType(31, Byte)
+                        NewOutput(ArrayLen) = 31
                         ArrayLen += 1
                         Continue For
                     End If
