@@ -287,8 +287,7 @@ Public Class Form1
                         Continue For
                     End If
                     If words2(j).StartsWith("h") AndAlso Integer.TryParse(words2(j).Substring(1), System.Globalization.NumberStyles.HexNumber, Nothing, Nothing) Then
-                        Dim value2 As String = words2(j).Substring(1)
-                        NewOutput(ArrayLen) = Byte.Parse(value2, System.Globalization.NumberStyles.HexNumber)
+                        NewOutput(ArrayLen) = Byte.Parse(words2(j).Substring(1), System.Globalization.NumberStyles.HexNumber)
                         ArrayLen += 1
                         Continue For
                     End If
