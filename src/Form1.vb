@@ -265,16 +265,16 @@ Public Class Form1
                 'end of control string so process it
 
                 Dim words As String() = ControlString.Split(New Char() {" "c})
-                Dim q As Integer
-                q = words.Length - 1
-                Dim q2 As Integer = 0
-                Dim words2(q) As String
-                Array.Clear(words2, 0, q)
+                Dim lastIndex As Integer
+                lastIndex = words.Length - 1
+                Dim wordIndex As Integer = 0
+                Dim words2(lastIndex) As String
+                Array.Clear(words2, 0, lastIndex)
 
                 For Each word As String In words
 
-                    words2(q2) = word.Trim
-                    q2 += 1
+                    words2(wordIndex) = word.Trim
+                    wordIndex += 1
                 Next
 
                 ' Each branch ends in Continue For, so the first matching test decides the byte.
